@@ -9,7 +9,7 @@ Friend Class DeveloperLicense
 
     Friend Shared ReadOnly Property RegDir() As String
         Get
-            Return ("Software\Telbeza\Licensing")
+            Return ("HKEY_CURRENT_USER\Software\Telbeza\Licensing")
         End Get
     End Property
 

@@ -49,7 +49,7 @@ Public Class LicenseSigningKey
 
         Dim bytes As Byte() = My.Computer.FileSystem.ReadAllBytes(strPath)
         If EncryptionPassword <> "" Then
-            Dim dbytes As Byte() = Rijndael256.DecryptBytes256Bit(bytes, EncryptionPassword, "<SALT_PLACEHOLDER>", 256, 7321, "<PARAMETER_PLACEHOLDER_1>", "<PARAMETER_PLACEHOLDER_2>")
+            Dim dbytes As Byte() = Rijndael256.DecryptBytes256Bit(bytes, EncryptionPassword, "<SALT_PLACEHOLDER>", 256, 7321, "NMV0XHQ4330728J5", "<PARAMETER_PLACEHOLDER_2>")
             Dim strXML As String = Encoding.ASCII.GetString(dbytes)
             m_rsa.FromXmlString(strXML)
         Else
@@ -59,7 +59,7 @@ Public Class LicenseSigningKey
     End Sub
     Public Sub SaveFile(ByVal strPath As String, Optional ByVal EncryptionPassword As String = "")
         If EncryptionPassword <> "" Then
-            Dim bytes As Byte() = Rijndael256.EncryptBytes256Bit(PrivateKeyBytes, EncryptionPassword, "<SALT_PLACEHOLDER>", 256, 7321, "<PARAMETER_PLACEHOLDER_1>", "<PARAMETER_PLACEHOLDER_2>", False)
+            Dim bytes As Byte() = Rijndael256.EncryptBytes256Bit(PrivateKeyBytes, EncryptionPassword, "<SALT_PLACEHOLDER>", 256, 7321, "NMV0XHQ4330728J5", "<PARAMETER_PLACEHOLDER_2>", False)
             My.Computer.FileSystem.WriteAllBytes(strPath, bytes, False)
         Else
             My.Computer.FileSystem.WriteAllBytes(strPath, PrivateKeyBytes, False)
