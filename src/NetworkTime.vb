@@ -149,17 +149,20 @@ Public Class NetworkTime
         ' Create a new endpoint for the NTP Server.
         Dim serverEndPoint As System.Net.IPEndPoint = New System.Net.IPEndPoint(ipEndPointAddresses(0), 123)
         ' Create the socket.
-        Dim clientSocket As New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp)
-        ' Connect to the endpoint.
-        clientSocket.Connect(serverEndPoint)
-        ' Set the ReceiveTimeout.
-        clientSocket.ReceiveTimeout = 5000
-        ' Send the 48 bytes input byte to the Socket.
-        clientSocket.Send(byteArray)
-        ' Receive the 48 bytes output byte from the Socket.
-        clientSocket.Receive(byteArray)
-        ' Close the Socket.
-        clientSocket.Close()
+        Dim clientSocket As New System.Net.Sockets.Socket(serverEndPoint.AddressFamily, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp)
+        Try
+            ' Connect to the endpoint.
+            clientSocket.Connect(serverEndPoint)
+            ' Set the ReceiveTimeout.
+            clientSocket.ReceiveTimeout = 5000
+            ' Send the 48 bytes input byte to the Socket.
+            clientSocket.Send(byteArray)
+            ' Receive the 48 bytes output byte from the Socket.
+            clientSocket.Receive(byteArray)
+        Finally
+            ' Close the Socket.
+            clientSocket.Close()
+        End Try
         ' Seconds (32 bits) from System.Byte[(Int32)40,(Int32)41, (Int32)42, (Int32)43]
         Dim intPart As UInt64 = BitConverter.ToUInt32(byteArray, 40)
         ' Seconds Fraction (32 bits) from System.Byte[(Int32)44,(Int32)45, (Int32)46, (Int32)47]

@@ -36,6 +36,8 @@ Public Class RandomKeyGenerator
         arrNumbers = Key_numbers.ToCharArray
 
         Dim i As Integer
+        Dim rng As RandomNumberGenerator = RandomNumberGenerator.Create
+        Dim randomBytes(3) As Byte
 
         For i = 1 To numchars
             Dim randomValue As Single
@@ -43,8 +45,8 @@ Public Class RandomKeyGenerator
 
             'get a random number for determining
             'if key character is a letter or number
-            Randomize()
-            randomValue = Rnd()
+            rng.GetBytes(randomBytes)
+            randomValue = (BitConverter.ToUInt32(randomBytes, 0) >> 8) / 16777216
             index = -1
             If CInt(111 * randomValue) Mod 2 = 0 Then 'char is a letter
                 Do While index < 0

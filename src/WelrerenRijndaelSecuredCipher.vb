@@ -123,7 +123,7 @@ Public Class Rijndael256
 
 
 
-        Dim decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        Dim decryptedByteCount = ReadFully(cryptoStream, plainTextBytes)
 
 
         memoryStream.Close()
@@ -231,7 +231,7 @@ Public Class Rijndael256
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length) {}
 
 
-        Dim decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        Dim decryptedByteCount = ReadFully(cryptoStream, plainTextBytes)
 
 
         memoryStream.Close()
@@ -287,7 +287,7 @@ Public Class Rijndael256
 
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length) {}
 
-        Dim decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        Dim decryptedByteCount = ReadFully(cryptoStream, plainTextBytes)
 
 
         memoryStream.Close()
@@ -301,6 +301,17 @@ Public Class Rijndael256
         Return plainTextBytes
 
 
+    End Function
+
+    ' A single Read may return only part of the data: read until the stream ends.
+    Private Shared Function ReadFully(ByVal cryptoStream As CryptoStream, ByVal buffer As Byte()) As Integer
+        Dim total As Integer = 0
+        Dim count As Integer
+        Do
+            count = cryptoStream.Read(buffer, total, buffer.Length - total)
+            total += count
+        Loop While count > 0
+        Return total
     End Function
 
 #End Region ' shared Functions
