@@ -238,9 +238,6 @@ Public Class Rijndael256
         cryptoStream.Close()
 
 
-        Dim plainText As String
-        plainText = Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
-
         ReDim Preserve plainTextBytes(decryptedByteCount - 1)
 
 
@@ -292,9 +289,6 @@ Public Class Rijndael256
 
         memoryStream.Close()
         cryptoStream.Close()
-
-        Dim plainText As String
-        plainText = Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
 
         ReDim Preserve plainTextBytes(decryptedByteCount - 1)
 
