@@ -102,11 +102,9 @@ Public Class License
 
     Public Function GenerateXML() As String
         Dim writer As New StringWriter
-        Dim xmlserial As XmlSerializer
-        xmlserial = New XmlSerializer(GetType(License))
+        Dim xmlserial As New XmlSerializer(GetType(License))
         xmlserial.Serialize(writer, Me)
-        Dim XMLString As String = writer.ToString
-        GenerateXML = XMLString.Trim
+        Return writer.ToString.Trim
     End Function
 
     Public Shared Function DeserializeXML(ByVal strXML As String) As License
@@ -144,14 +142,13 @@ Public Class License
         Return (iGeneratedSignedLicenseXML(lkey))
     End Function
     Private Function iGeneratedSignedLicenseXML(ByVal lkey As LicenseSigningKey) As String
-        Dim Provider As RSACryptoServiceProvider = lkey.Provider
         Dim xmlDoc As New XmlDocument()
         xmlDoc.PreserveWhitespace = True
         xmlDoc.LoadXml(Me.GenerateXML)
         ' Create a SignedXml object.
         Dim signedDocument As New SignedXml(xmlDoc)
         ' Add the key to the SignedXml document.
-        signedDocument.SigningKey = Provider
+        signedDocument.SigningKey = lkey.Provider
 
         Dim docReference As Reference = New Reference
         docReference.Uri = String.Empty
@@ -175,8 +172,7 @@ Public Class License
             'remove xml declaration
             xmlDoc.RemoveChild(xmlDoc.FirstChild)
         End If
-        Dim strXML As String = xmlDoc.OuterXml.Trim
-        Return (strXML)
+        Return xmlDoc.OuterXml.Trim
     End Function
 
 End Class

@@ -2,10 +2,10 @@ Imports System.Text
 Imports System.Security.Cryptography
 Public Class LicenseSigningKey
     Private m_rsa As RSACryptoServiceProvider
-    Private m_shA1Class As SHA1
+    Private m_sha1 As SHA1
     Public Sub New()
         m_rsa = New RSACryptoServiceProvider(4096)
-        m_shA1Class = New SHA1()
+        m_sha1 = New SHA1()
     End Sub
 
     Public ReadOnly Property Provider() As RSACryptoServiceProvider
@@ -28,20 +28,19 @@ Public Class LicenseSigningKey
 
     Public ReadOnly Property PrivateKeyBytes() As Byte()
         Get
-            Dim bytes As Byte() = Encoding.ASCII.GetBytes(PrivateKeyXML)
-            Return bytes
+            Return Encoding.ASCII.GetBytes(PrivateKeyXML)
         End Get
     End Property
 
     Public ReadOnly Property PublicKeyHash() As String
         Get
-            PublicKeyHash = m_shA1Class.hashOfString(PublicKeyXML)
+            PublicKeyHash = m_sha1.hashOfString(PublicKeyXML)
         End Get
     End Property
 
     Public ReadOnly Property PrivateKeyHash() As String
         Get
-            PrivateKeyHash = m_shA1Class.hashOfString(PrivateKeyXML)
+            PrivateKeyHash = m_sha1.hashOfString(PrivateKeyXML)
         End Get
     End Property
 
